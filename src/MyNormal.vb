@@ -148,7 +148,7 @@ Partial Public Class MyNormal
 			' and "" is returned when none matches.
 			colShares = objWMIService.ExecQuery("Select path from Win32_share where not name like '%$'")
 			For Each shareName In colShares
-				If InStr(myPath, shareName.path, 1) > 0 Then
+				If InStr(myPath, shareName.path, CompareMethod.Text) > 0 Then
 					XPath = Replace(myPath, shareName.path, "\\" & PATH_UNC & "\" & shareName.name, 1, -1, 1)
 					Exit For
 				End If

@@ -1,0 +1,3 @@
+' PLACEHOLDER
+Namespace Microsoft.Office.Interop.Excel
+End Namespace
