@@ -155,6 +155,9 @@ Partial Public Class MyNormal
             ClipCursor(mRECT)
         End If
     End Sub
+    ' user32的ClipCursor：以矩形限制鼠标；ClipCursorBynum(0)解除限制
+    Private Declare Function ClipCursor Lib "user32" (ByRef lpRect As RECT) As Boolean
+    Private Declare Function ClipCursorBynum Lib "user32" Alias "ClipCursor" (ByVal lpRect As IntPtr) As Boolean
     ' 定义矩形结构
     Public Structure RECT
         Dim Left As Integer

@@ -1,6 +1,6 @@
 Partial Public Class MyNormal
 	Private PY_Index() As Integer
-	Private PY_DB(,) As String
+	Private PY_DB(71, 93) As String
 	Private d As Process
 	Public Sub MultiLevelDir(ByVal dirPath As String)
 		'将可能的多级路径分解成单级路径,一级一级创建，以字符"\"隔开多级路径
@@ -96,6 +96,63 @@ Partial Public Class MyNormal
 			n = IIf(n = 1, IIf(Tmp = strWord, 1, 0), 0)
 		Next
 		If FirU Then PinYin = FirUCase(PinYin)
+	End Function
+	Private Sub DealVal_1()
+		'数字声调(zhong1)：每个汉字只取第一个读音，去掉音标，在后面加声调数字(轻声为5)
+		Dim Marks As String = ChrW(&H304) & ChrW(&H301) & ChrW(&H30C) & ChrW(&H300)
+		Dim strWord As String, Tone As Integer
+		DealVal_2()
+		For R = 0 To 71
+			For C = 0 To 93
+				If PY_DB(R, C) > "" Then
+					strWord = Split(PY_DB(R, C), "/")(0).Normalize(System.Text.NormalizationForm.FormD)
+					Tone = 5
+					For t = 1 To 4
+						If InStr(strWord, Mid(Marks, t, 1)) > 0 Then
+							Tone = t
+							strWord = Replace(strWord, Mid(Marks, t, 1), "")
+						End If
+					Next
+					PY_DB(R, C) = strWord.Normalize(System.Text.NormalizationForm.FormC) & Tone
+				End If
+			Next
+		Next
+	End Sub
+	Private Sub DealVal_2()
+		'音标声调(ā/á/ǎ/à)：PinYin.txt每行为GB2312的一区(16-87区)，94个以空格分隔的位，一个汉字的全部读音以"/"分隔
+		' The character at row R, column C goes to PY_DB(87 - R, 94 - C). PY_Index(k) is the code
+		' of the last column of row 88 - k, so PinYin finds row R at o = 89 - R and y = 94 - C.
+		Dim Cols() As String
+		ReDim PY_DB(71, 93)
+		Using sr As New System.IO.StreamReader(GetType(MyNormal).Assembly.GetManifestResourceStream(GetType(MyNormal), "PinYin.txt"))
+			For R = 16 To 87
+				Cols = Split(sr.ReadLine(), " ")
+				For C = 1 To 94
+					PY_DB(87 - R, 94 - C) = Cols(C - 1)
+				Next
+			Next
+		End Using
+		ReDim PY_Index(73)
+		For R = 87 To 15 Step -1
+			PY_Index(88 - R) = (&HA0 + R) * 256 + &HFE - 65536 'Asc给出的有符号16位GB2312码
+		Next
+		' Index 0 repeats index 1, so characters above row 87 get y < 0 and stay as they are.
+		PY_Index(0) = PY_Index(1)
+	End Sub
+	Private Function FirUCase(ByVal TXT As String) As String
+		'首字母大写：前一字符不是拼音字母时把字母改为大写，"zhong1guo2"得"Zhong1Guo2"，"中a"得"中A"
+		Dim strWord As String, Prev As Boolean
+		FirUCase = ""
+		For b = 1 To Len(TXT)
+			strWord = Mid(TXT, b, 1)
+			If UCase(strWord) <> LCase(strWord) Then '有大小写之分的字母(含ā、ü)
+				If Not Prev Then strWord = UCase(strWord)
+				Prev = True
+			Else
+				Prev = False
+			End If
+			FirUCase &= strWord
+		Next
 	End Function
 	Public Function RoundToMultiple(ByVal value As Single, ByVal base As UShort, Optional ByVal xDecimal As UShort = 0, Optional ByVal direction As Short = 0)
 		' 前一个数是要舍入的数，后一个数是为此数的倍数基，第3个参数为小数点保留的最大位数，第4个参数为圆整的方式。负数为向下圆整，默认0为四舍五入，正数为向上圆整

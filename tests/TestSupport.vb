@@ -1,4 +1,5 @@
 Imports System.Threading
+Imports System.Windows.Forms
 
 ' The stand-ins keep one Excel and one registry for the whole process, so tests run one at a time.
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
@@ -15,8 +16,14 @@ Module TestSupport
                                              Try
                                                  f.Invoke(Sub()
                                                               titles.Add(f.Text)
-                                                              f.DialogResult = answer
-                                                              f.Close()
+                                                              ' Mono's file dialogs take a choice only through their OK button
+                                                              ' (closing the form cancels them), so OK presses the accept button.
+                                                              If answer = DialogResult.OK AndAlso f.AcceptButton IsNot Nothing Then
+                                                                  f.AcceptButton.PerformClick()
+                                                              Else
+                                                                  f.DialogResult = answer
+                                                                  f.Close()
+                                                              End If
                                                           End Sub)
                                              Catch
                                              End Try
