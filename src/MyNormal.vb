@@ -262,22 +262,22 @@ Partial Public Class MyNormal
 		Else
 			ReDim oneArr(step_s)
 		End If
-		NO -= 1
+		NO -= 1 - n
 		If Otype = 1 Then
 			For indx = n To step_s
 				' DBNull becomes ""; other values are upper-cased.
 				If IsDBNull(twoD(indx, NO)) Then
-					oneArr(indx) = ""
+					oneArr(indx - n) = ""
 				Else
-					oneArr(indx) = UCase(twoD(indx, NO))
+					oneArr(indx - n) = UCase(twoD(indx, NO))
 				End If
 			Next
 		Else
 			For indx = n To step_s
 				If IsDBNull(twoD(NO, indx)) Then
-					oneArr(indx) = ""
+					oneArr(indx - n) = ""
 				Else
-					oneArr(indx) = UCase(twoD(NO, indx))
+					oneArr(indx - n) = UCase(twoD(NO, indx))
 				End If
 			Next
 		End If

@@ -73,6 +73,10 @@ Public Class MyNormalTests
         Dim a(,) As Object = {{"a", "x"}, {DBNull.Value, "y"}}
         Assert.Equal(New Object() {"A", ""}, m.TWOtoOne(a, 1))
         Assert.Equal(New Object() {"", "Y"}, m.TWOtoOne(a, -2))
+        ' A 1-based array, as Excel's Range.Value gives it
+        Dim b As Array = Array.CreateInstance(GetType(Object), {2, 2}, {1, 1})
+        b.SetValue("p", 1, 2) : b.SetValue("q", 2, 2)
+        Assert.Equal(New Object() {"P", "Q"}, m.TWOtoOne(b, 2))
     End Sub
 
     <Fact> Sub TyreDin_ReadsTheRimSize()
