@@ -1,3 +1,0 @@
-' PLACEHOLDER
-Namespace Microsoft.Office.Interop.Excel
-End Namespace
