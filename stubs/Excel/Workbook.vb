@@ -91,7 +91,9 @@ Namespace Microsoft.Office.Interop.Excel
         End Sub
 
         Friend Shared Function XLValue(c As IXLCell) As Object
-            Dim v As XLCellValue = If(c.HasFormula, c.CachedValue, c.Value)
+            Return ToObj(If(c.HasFormula, c.CachedValue, c.Value))
+        End Function
+        Friend Shared Function ToObj(v As XLCellValue) As Object
             Select Case v.Type
                 Case XLDataType.Blank : Return Nothing
                 Case XLDataType.Boolean : Return v.GetBoolean()
@@ -102,7 +104,7 @@ Namespace Microsoft.Office.Interop.Excel
             End Select
         End Function
 
-        Private Shared ReadOnly LinkRx As New Regex("'?([^'\[=(,+\-*/&]*)\[([^\]]+)\]")
+        Private Shared ReadOnly LinkRx As New Regex("(?:'([^'\[]*))?\[([^\]]+)\]")
         Private Shared Function LinkName(m As Match) As String
             Dim d As String = m.Groups(1).Value
             Return If(d = "", m.Groups(2).Value, System.IO.Path.Combine(Excel.Application.FixPath(d), m.Groups(2).Value))
@@ -232,7 +234,7 @@ Namespace Microsoft.Office.Interop.Excel
 
     Friend Class Cell
         Public Value As Object, Formula As String
-        Public FontColor As Object = XlColorIndex.xlColorIndexAutomatic, Fill As Object = XlColorIndex.xlColorIndexNone
+        Public FontColor As Object = -4105, Fill As Object = -4142
         Public Wrap As Object = False, HAlign As Object = 1, VAlign As Object = -4107
         Public Phonetic As String = "", PhVisible As Object = False
     End Class
@@ -281,6 +283,7 @@ Namespace Microsoft.Office.Interop.Excel
             If m.Success Then Return Application.ReadExternal(m.Groups(1).Value, m.Groups(2).Value, m.Groups(3).Value, CInt(m.Groups(5).Value), Excel.Range.ColNum(m.Groups(4).Value))
             Try
                 Dim v As Object = XLWorkbook.EvaluateExpr(f.Substring(1))
+                If TypeOf v Is XLCellValue Then v = Workbook.ToObj(v)
                 Return If(TypeOf v Is String AndAlso v = "", Nothing, v)
             Catch
                 Return Nothing
@@ -357,8 +360,8 @@ Namespace Microsoft.Office.Interop.Excel
             Sheet.CheckWrite()
             If Width = -1 Or Height = -1 Then
                 Using img = System.Drawing.Image.FromFile(Application.FixPath(Filename))
-                    If Width = -1 Then Width = img.Width * 72 / img.HorizontalResolution
-                    If Height = -1 Then Height = img.Height * 72 / img.VerticalResolution
+                    If Width = -1 Then Width = img.Width * 72 / If(img.HorizontalResolution > 0, img.HorizontalResolution, 96)
+                    If Height = -1 Then Height = img.Height * 72 / If(img.VerticalResolution > 0, img.VerticalResolution, 96)
                 End Using
             ElseIf Not File.Exists(Application.FixPath(Filename)) Then
                 Throw New FileNotFoundException(Filename)
