@@ -34,9 +34,11 @@ Namespace Microsoft.Office.Interop.Excel
         End Function
 
         Friend Shared Function ColNum(s As String) As Integer
+            Dim n As Integer
             For Each ch In s.ToUpper()
-                ColNum = ColNum * 26 + AscW(ch) - 64
+                n = n * 26 + AscW(ch) - 64
             Next
+            Return n
         End Function
         Friend Shared Function ColName(c As Integer) As String
             Dim s As String = ""
