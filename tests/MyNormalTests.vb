@@ -1,5 +1,4 @@
 ' MyNormal's jobs (PinYin needs LANG=zh_CN.UTF-8, the dialogs and boxes Xvfb, MultiLevelDir MONO_IOMAP=all).
-Imports System.Windows.Forms
 
 Public Class MyNormalTests
     Private ReadOnly m As New MyNormal

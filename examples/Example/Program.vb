@@ -2,6 +2,7 @@
 Module Program
     Sub Main(args As String())
         Dim normal As New ZENSATEC.MyNormal
+        Console.OutputEncoding = New System.Text.UTF8Encoding(False)
         For Each arg As String In args
             If arg Like "*#*" Then
                 Console.WriteLine(arg & ": rim " & normal.TyreDin(arg) & " in")
