@@ -28,7 +28,8 @@ Public Class Folder
         Dim entryName As String = ""
         Dim zipPath As String
         If TypeOf vItem Is FolderItem Then
-            zipPath = vItem.ZipPath : entryName = vItem.EntryName
+            Dim item As FolderItem = vItem
+            zipPath = item.ZipPath : entryName = item.EntryName
         Else
             zipPath = CType(vItem, FolderItems).ZipPath
         End If
