@@ -16,8 +16,14 @@ Module TestSupport
                                              Try
                                                  f.Invoke(Sub()
                                                               titles.Add(f.Text)
-                                                              f.DialogResult = answer
-                                                              f.Close()
+                                                              ' Mono's file dialogs take a choice only through their OK button
+                                                              ' (closing the form cancels them), so OK presses the accept button.
+                                                              If answer = DialogResult.OK AndAlso f.AcceptButton IsNot Nothing Then
+                                                                  f.AcceptButton.PerformClick()
+                                                              Else
+                                                                  f.DialogResult = answer
+                                                                  f.Close()
+                                                              End If
                                                           End Sub)
                                              Catch
                                              End Try
