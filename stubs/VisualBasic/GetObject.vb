@@ -9,7 +9,7 @@ Public Module GetObjectStandIn
     Public Function GetObject(Optional PathName As String = Nothing, Optional [Class] As String = Nothing) As Object
         If PathName = "" Then Return CreateObject([Class])
         If PathName.StartsWith("winmgmts:", StringComparison.OrdinalIgnoreCase) Then Return New SWbemServices
-        Throw New NotImplementedException()
+        Return New Microsoft.Office.Interop.Excel.Application().Workbooks.Open(PathName)
     End Function
 End Module
 
