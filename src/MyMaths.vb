@@ -82,9 +82,9 @@ Public Class MyMaths
         ' Only one turn is removed. Tan repeats every half turn, so this only matters for the
         ' exact vertical and horizontal tests.
         If ang >= M Then ang = ang - M
-        If ang = 0.5 * Math.PI OrElse ang = 1.5 * Math.PI Then
+        If ang = CSng(0.5 * Math.PI) OrElse ang = CSng(1.5 * Math.PI) Then
             S = 1 : D = 0 : K = -p.X
-        ElseIf ang = 0 OrElse ang = Math.PI Then
+        ElseIf ang = 0 OrElse ang = CSng(Math.PI) Then
             S = 0 : D = 1 : K = -p.Y
         Else
             ' Slope form T*x - y + (p.Y - T*p.X) = 0; e.g. p = (1, 2) at PI/4 gives {1, -1,
@@ -1131,12 +1131,12 @@ Public Class MyMaths
         ' PI/6, or 5*PI/6 for a second-quadrant arc.
         Dim ang4 As Single = Math.Abs(Math.Asin(tagY / ar))
 
-        If ang1 >= 0 AndAlso ang2 <= 0.5 * Math.PI Then '第一象限=+
+        If ang1 >= 0 AndAlso ang2 <= CSng(0.5 * Math.PI) Then '第一象限=+
             If tagY >= 0 AndAlso tagY <= ar Then clockwise = True
-        ElseIf ang1 >= 0.5 * Math.PI AndAlso ang2 <= Math.PI Then '第二象限=-0
+        ElseIf ang1 >= 0.5 * Math.PI AndAlso ang2 <= CSng(Math.PI) Then '第二象限=-0
             If tagY >= 0 AndAlso tagY <= ar Then clockwise = True
             ang4 = Math.PI - ang4
-        ElseIf ang1 >= Math.PI AndAlso ang2 <= 1.5 * Math.PI Then '第三象限=--
+        ElseIf ang1 >= Math.PI AndAlso ang2 <= CSng(1.5 * Math.PI) Then '第三象限=--
             If tagY >= -ar AndAlso tagY <= 0 Then clockwise = True
             ' The third- and fourth-quadrant branches return directly; only the first two can
             ' yield -1.

@@ -1,4 +1,5 @@
 Imports System.Threading
+Imports System.Windows.Forms
 
 ' The stand-ins keep one Excel and one registry for the whole process, so tests run one at a time.
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
