@@ -1,6 +1,3 @@
-Imports ClosedXML.Excel
-Imports XL = Microsoft.Office.Interop.Excel
-
 ' GetExcel and DirectAccess 3 and 4 on a book that is not open reach Excel through GetObject.
 Public Class GetExcelTests
     Private ReadOnly App As New XL.Application

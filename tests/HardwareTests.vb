@@ -1,7 +1,3 @@
-Imports System.Net.NetworkInformation
-Imports System.Text.RegularExpressions
-Imports ZENSATEC
-
 ' GetHardwareID, GetUserID and XPath ask WMI, here the System.Management and GetObject stand-ins.
 Public Class HardwareTests
     Private ReadOnly n As New MyNormal

@@ -1,5 +1,3 @@
-Imports Mono.Data.Sqlite
-
 Public Class MyDataTests
     ' An SQLite file stands in for the .accdb (see stubs/ADODB).
     Private Shared Function NewDb() As String

@@ -1,6 +1,3 @@
-Imports ClosedXML.Excel
-Imports XL = Microsoft.Office.Interop.Excel
-
 ' MyExcel's jobs on the Excel stand-in. Each test starts a fresh Excel (Quit closes every workbook).
 Public Class MyExcelTests
     Private ReadOnly App As XL.Application = CType(CreateObject("Excel.Application"), XL.Application)

@@ -1,5 +1,3 @@
-Imports ZENSATEC
-
 ' Figures worked by hand; angles in radians. MyMaths and MyCurve are Friend (InternalsVisibleTo).
 Public Class MyMathsTests
     Private ReadOnly m As New MyMaths

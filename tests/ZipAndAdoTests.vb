@@ -1,6 +1,3 @@
-Imports System.IO.Compression
-Imports ClosedXML.Excel
-
 Public Class ZipAndAdoTests
     Private Shared Function NewExcel() As ZENSATEC.MyExcel
         Return New ZENSATEC.MyExcel(New Microsoft.Office.Interop.Excel.Application)

@@ -7,9 +7,6 @@
 '   that range, "select * from [Sheet$]" the sheet's used range, with no header row, handed on to
 '   ClosedXML. Fields are those of the first record; Update writes the changed ones back into the
 '   cells and saves the file.
-Imports System.Text.RegularExpressions
-Imports ClosedXML.Excel
-Imports Mono.Data.Sqlite
 
 Public Enum ObjectStateEnum
     adStateClosed = 0

@@ -2,10 +2,6 @@
 ' Excel is not to be had here. Only what ZENSATEC calls: the Application (one shared Excel process,
 ' found by CreateObject through its ProgId), its Workbooks, external references and the enums.
 ' Workbooks live in memory; .xlsx files are read and written through ClosedXML.
-Imports System.IO
-Imports System.Runtime.InteropServices
-Imports System.Text.RegularExpressions
-Imports ClosedXML.Excel
 
 Namespace Microsoft.Office.Core
     Public Enum MsoAutomationSecurity

@@ -1,7 +1,5 @@
 ' Stand-in for Excel's interop assembly: Range (areas of cells, whole rows or whole columns of a
 ' worksheet), its Areas, Font, Interior, Phonetics and Characters.
-Imports System.Runtime.InteropServices
-Imports System.Text.RegularExpressions
 
 Namespace Microsoft.Office.Interop.Excel
     Friend Structure Rect

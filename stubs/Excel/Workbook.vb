@@ -1,9 +1,5 @@
 ' Stand-in for Excel's interop assembly: workbooks, worksheets, names, custom document properties
 ' and shapes, kept in memory. Cell values and custom properties go to and from .xlsx through ClosedXML.
-Imports System.IO
-Imports System.Runtime.InteropServices
-Imports System.Text.RegularExpressions
-Imports ClosedXML.Excel
 
 Namespace Microsoft.Office.Interop.Excel
     Public Class Workbook

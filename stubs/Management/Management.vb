@@ -2,10 +2,6 @@
 ' ZENSATEC sends, "SELECT ... FROM Class [WHERE [NOT] Prop = | LIKE 'text']", from this machine:
 ' disks from /sys/block, the processor from /proc/cpuinfo, network adapters and their addresses,
 ' and shares from Samba's smb.conf (the file named by SMB_CONF, else /etc/samba/smb.conf).
-Imports System.IO
-Imports System.Net.NetworkInformation
-Imports System.Reflection
-Imports System.Text.RegularExpressions
 
 Public Class ManagementObjectSearcher
     Implements IDisposable

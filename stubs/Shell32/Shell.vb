@@ -2,8 +2,6 @@
 ' Only what ZENSATEC calls: Shell.NameSpace, Folder.Items, FolderItems.Item and Folder.CopyHere.
 ' As in Windows, a .zip file's NameSpace is the archive itself; the unpacking is handed on to
 ' System.IO.Compression.
-Imports System.IO
-Imports System.IO.Compression
 
 Public Class Shell
     Public Function [NameSpace](vDir As Object) As Folder

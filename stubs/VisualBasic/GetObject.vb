@@ -2,8 +2,6 @@
 ' "winmgmts:" gives a WMI service that answers from the System.Management stand-in; a class with
 ' no path gives the running instance (for Excel, what CreateObject gives: every Application sees
 ' the one Excel's workbooks); a file path opens that workbook in Excel and gives the Workbook.
-Imports System.Management
-Imports System.Text.RegularExpressions
 
 Public Module GetObjectStandIn
     Public Function GetObject(Optional PathName As String = Nothing, Optional [Class] As String = Nothing) As Object
