@@ -690,7 +690,7 @@ L0:     MsgBox(Err.Description) : Err.Clear()
                 For Each RConfig In myKey
                     ' Picks the lowest unused LocationN number. E.g. with Location0, Location1 and
                     ' Location3 it takes 2; with no gaps it takes the key count.
-                    If iValue = -1 Then If Not myKey.Contains("Location" & i) Then iValue = i
+                    If iValue = -1 Then If Not myKey.Contains("Location" & i, StringComparer.OrdinalIgnoreCase) Then iValue = i
                     locKey = Hiv & "\" & myTrustedLoc & "\" & RConfig '先取 Config 再取 Path
                     RetValue = ""
                     RetValue = UCase(My.Computer.Registry.GetValue(locKey, "Path", Nothing))

@@ -128,17 +128,18 @@ Public Class MyExcelTests
         Try
             X.EnableVBA()
             Assert.Equal(1, My.Computer.Registry.GetValue("HKEY_CURRENT_USER\" & baseKey & "\Security", "AccessVBOM", 0))
-            ' Mono's registry gives subkey names in lower case, so MyExcel's search for the lowest
-            ' free LocationN is left out here: the key starts with no locations.
+            ' The new path takes the lowest free LocationN; the others stay.
             Dim loc = "HKEY_CURRENT_USER\" & baseKey & "\Security\Trusted Locations"
-            Microsoft.Win32.Registry.CurrentUser.CreateSubKey(loc.Substring(18))
+            My.Computer.Registry.SetValue(loc & "\Location0", "Path", "C:\A")
+            My.Computer.Registry.SetValue(loc & "\Location2", "Path", "C:\B")
             App.AutomationSecurity = Microsoft.Office.Core.MsoAutomationSecurity.msoAutomationSecurityForceDisable
             X.TrustedLoc("Excel", {"D:\NEW"})
-            Assert.Equal("D:\NEW", My.Computer.Registry.GetValue(loc & "\Location0", "Path", Nothing))
-            Assert.Null(My.Computer.Registry.GetValue(loc & "\Location0", "AllowSubfolders", Nothing))
+            Assert.Equal("D:\NEW", My.Computer.Registry.GetValue(loc & "\Location1", "Path", Nothing))
+            Assert.Equal("C:\A", My.Computer.Registry.GetValue(loc & "\Location0", "Path", Nothing))
+            Assert.Null(My.Computer.Registry.GetValue(loc & "\Location1", "AllowSubfolders", Nothing))
             X.TrustedLoc("Excel", {"D:\NEW"}, True)   ' found again: only AllowSubfolders is set
-            Assert.Equal(1, My.Computer.Registry.GetValue(loc & "\Location0", "AllowSubfolders", 0))
-            Assert.Equal(1, Microsoft.Win32.Registry.CurrentUser.OpenSubKey(loc.Substring(18)).SubKeyCount)
+            Assert.Equal(1, My.Computer.Registry.GetValue(loc & "\Location1", "AllowSubfolders", 0))
+            Assert.Equal(3, Microsoft.Win32.Registry.CurrentUser.OpenSubKey(loc.Substring(18)).SubKeyCount)
             Assert.Equal(Microsoft.Office.Core.MsoAutomationSecurity.msoAutomationSecurityForceDisable, App.AutomationSecurity)
         Finally
             Microsoft.Win32.Registry.CurrentUser.DeleteSubKeyTree("Software\Microsoft\Office", False)
