@@ -231,12 +231,12 @@ Partial Public Class MyNormal
                         End If
                     ElseIf FilterClass = 2 Then
                         If FilterIndex < 4 Then
-                            extList = {".docx", ".doc", ".pdf"}
+                            extList = {".docx", ".xlsx", ".pdf"}
                             .FileName &= extList(FilterIndex - 1)
                         End If
                     Else
                         If FilterIndex < 2 Then
-                            extList = {".accdb"}
+                            extList = {If(FilterClass = 3, ".accdb", ".dwg")}
                             .FileName &= extList(FilterIndex - 1)
                         End If
                     End If
@@ -306,11 +306,11 @@ Partial Public Class MyNormal
         Dim isWrong As Boolean
         If Not IsNumeric(dia) Then
             isWrong = True
+        ElseIf Val(dia) <= 0 Then
+            isWrong = True
         ElseIf InStr(dia, ".") > 0 Then
             dia = Mid(dia, InStr(dia, ".") + 1)
             If Len(dia) > 1 OrElse dia = "0" Then isWrong = True
-        ElseIf Val(dia) <= 0 Then
-            isWrong = True
         End If
         ' Failure shows a modal warning box, so this is meant for UI input checks.
         If isWrong Then

@@ -123,6 +123,14 @@ Public Class MyNormalTests
         File.WriteAllText(f, "")
         CloseBoxes(Sub() r = m.myOpenFlDialog(d, "b", "", 0, 2), DialogResult.OK)
         Assert.Equal(f, r)
+        ' Word/Excel/PDF's second filter is Excel's; class 4 starts with drawings, class 3 is Access.
+        For Each n In {"report.doc", "report.xlsx", "plan.accdb", "plan.dwg", "data.accdb"}
+            File.WriteAllText(Path.Combine(d, n), "")
+        Next
+        For Each c In {({"report.xlsx", 2, 2}), ({"plan.dwg", 4, 1}), ({"data.accdb", 3, 1})}
+            CloseBoxes(Sub() r = m.myOpenFlDialog(d, Path.GetFileNameWithoutExtension(c(0)), "", c(1), c(2)), DialogResult.OK)
+            Assert.Equal(Path.Combine(d, c(0)), r)
+        Next
         CloseBoxes(Sub() r = m.myOpenFlDialog(f, MSelect:=True), DialogResult.OK)
         Assert.Equal({f}, r)
     End Sub
@@ -139,10 +147,10 @@ Public Class MyNormalTests
     <Fact> Sub VerifyNum_AcceptsPositiveNumbersWithOneNonZeroDecimal()
         Assert.Empty(CloseBoxes(Sub()
                                     Assert.True(m.VerifyNum(" 12 "))
-                                    Assert.True(m.VerifyNum("1.5"))
+                                    Assert.True(m.VerifyNum("0.5"))
                                     Assert.True(m.VerifyNum(3))
                                 End Sub))
-        For Each v In {"1.25", "1.0", "0", "-2", "x"}
+        For Each v In {"1.25", "1.0", "0", "-2", "-1.5", "-0.5", "x"}
             Dim r As Boolean = True
             Assert.Equal({"数值错误"}, CloseBoxes(Sub() r = m.VerifyNum(v)))
             Assert.False(r, v)
