@@ -576,7 +576,7 @@ Public Class MyMaths
                 ' BT is the angle between the center line and the radius to the tangent point.
                 ' Example: o1 (0,0), o2 (4,0), r1 4 and r2 2 give PI/3, and counterclockwise
                 ' the tangent points are (2, 3.464) and (5, 1.732).
-                BT = Math.Acos(difR / lenObjs)
+                BT = Math.Acos((r1 - r2) / lenObjs)
             Else
                 BT = Math.Acos(sumR / lenObjs)
             End If

@@ -98,6 +98,11 @@ Public Class MyMathsTests
         Assert.Equal(PI / 3, t(0), 4)
         Near(t(2), 2, 3.4641)
         Near(t(3), 5, 1.7321)
+        ' With r1 < r2, (0,0) r 2 and (4,0) r 4: acos(-2/4) = 2*PI/3, touching at (-1,1.732) and (2,3.464).
+        t = m.TwoCCTangent(1, False, New PointF(0, 0), New PointF(4, 0), 2, 4)
+        Assert.Equal(2 * PI / 3, t(0), 4)
+        Near(t(2), -1, 1.7321)
+        Near(t(3), 2, 3.4641)
         ' Inner tangent of (0,0) r 4 and (10,0) r 2: acos(6/10), touching at (2.4,3.2) and (8.8,-1.6).
         t = m.TwoCCTangent(2, False, New PointF(0, 0), New PointF(10, 0), 4, 2)
         Assert.Equal(Math.Acos(0.6) - PI, t(1), 4)
