@@ -712,7 +712,8 @@ Public Class MyMaths
 
             ' The contact with circle 1 lies on the line through cc1 and o3. Adding PI
             ' switches the end angle from the side facing away from cc1 to the side facing it.
-            If getR1 < 0 Then
+            ' This is applied when r1 was grown by r3 (the fillet touches circle 1 from outside).
+            If r1 > Math.Abs(getR1) Then
                 ang3 = ang3 + Math.PI
                 If ang3 > 2 * Math.PI Then ang3 -= 2 * Math.PI
             End If

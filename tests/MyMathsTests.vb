@@ -131,6 +131,15 @@ Public Class MyMathsTests
         Near(f.startPoint, 7.0625, -4.91132)
         Near(f.endPoint, 9.296875, -3.68349)
         Assert.Equal(2 * 1.38218, f.length, 3)
+        ' Apart arcs (0,0) r 5 and (12,0) r 3, fillet 6 around circle 2: center (10.667,-2.687), 11 from
+        ' (0,0), touching circle 1 at 5/11 of it.
+        f = m.Fillet(New MyCurve(New PointF(0, 0), 5, 0, PI / 2), New MyCurve(New PointF(12, 0), 3, PI / 2, PI), 6)
+        Near(f.endPoint, 4.84848, -1.22155)
+        Assert.Equal(10.70725, f.length, 0.001)
+        ' Both negative, (0,0) r -10 and (12,0) r -6, fillet 1: center (7.333,5.217), 9 from (0,0),
+        ' touching circle 1 at 10/9 of it.
+        f = m.Fillet(New MyCurve(New PointF(0, 0), -10, 0, PI), New MyCurve(New PointF(12, 0), -6, 0, PI), 1)
+        Near(f.endPoint, 8.14815, 5.79721)
         ' Arc (0,0) r 10 over the first quadrant and line x = 6 downward, fillet 2 on the
         ' center's side: center (4, 6.928), from the line at (6, 6.928) (angle 0) to the arc at PI/3.
         Dim line = Ln(6, 20, 6, 0)
