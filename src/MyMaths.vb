@@ -626,7 +626,7 @@ Public Class MyMaths
         r2 = Math.Abs(getR2)
 
         r3 = Math.Abs(r3)
-        If r1 + r2 + r3 = 0 Then
+        If r1 = 0 OrElse r2 = 0 OrElse r3 = 0 Then
             MsgBox("三个圆弧半径任意一个都不能为0或圆心重叠！")
             Return Nothing
         End If

@@ -137,9 +137,11 @@ Public Class MyMathsTests
         Near(f.endPoint, 4.84848, -1.22155)
         Assert.Equal(10.70725, f.length, 0.001)
         ' Both negative, (0,0) r -10 and (12,0) r -6, fillet 1: center (7.333,5.217), 9 from (0,0),
-        ' touching circle 1 at 10/9 of it.
+        ' touching circle 1 at 10/9 of it. A zero radius is refused with a box.
         f = m.Fillet(New MyCurve(New PointF(0, 0), -10, 0, PI), New MyCurve(New PointF(12, 0), -6, 0, PI), 1)
         Near(f.endPoint, 8.14815, 5.79721)
+        Assert.Single(CloseBoxes(Sub() f = m.Fillet(New MyCurve(New PointF(0, 0), 10, 0, PI), New MyCurve(New PointF(12, 0), 6, 0, PI), 0)))
+        Assert.Null(f)
         ' Arc (0,0) r 10 over the first quadrant and line x = 6 downward, fillet 2 on the
         ' center's side: center (4, 6.928), from the line at (6, 6.928) (angle 0) to the arc at PI/3.
         Dim line = Ln(6, 20, 6, 0)
