@@ -1220,10 +1220,10 @@ Public Class MyMaths
         ' When the sorted angles differ by more than half a turn, the corner is measured the
         ' other way round. clockwise = -1 then sends the bisector below ang1 and makes the
         ' returned radius negative.
-        If ang3 > Math.PI Then
+        If ang3 > CSng(Math.PI) Then
             ang3 = 2 * Math.PI - ang3
             clockwise = -1
-        ElseIf ang3 = Math.PI Then
+        ElseIf ang3 = CSng(Math.PI) Then
             ' Opposite rays form no corner, so no fillet is made.
             Return Nothing
         End If

@@ -123,6 +123,8 @@ Public Class MyMathsTests
         Assert.Equal(PI, f.startAng, 4)
         Assert.Equal(1.5 * PI, f.endAng, 4)
         Assert.Equal(PI / 2, f.length, 4)
+        ' Opposite rays form no corner.
+        Assert.Null(m.Fillet(1, New PointF(0, 0), New PointF(5, 0), New PointF(-5, 0)))
         ' Crossing arcs (0,0) r 10 and (8,0) r 5, fillet 2: offset circles 8 and 3 meet at
         ' 8*(119/128, -0.36835) = (7.4375,-2.94679); it touches circle 2 at (7.0625,-4.91132) and
         ' circle 1 at (9.296875,-3.68349), 1.38218 rad apart.
