@@ -1319,6 +1319,8 @@ Public Class MyMaths
             ElseIf ang1 > 1.5 * Math.PI Then
                 ang1 -= 2 * Math.PI
                 If ang1 < c11.startAng OrElse ang1 > c11.endAng Then Return Nothing
+            Else
+                Return Nothing
             End If
         End If
         c11 = Nothing

@@ -154,6 +154,10 @@ Public Class MyMathsTests
         Near(f.endPoint, 5, 8.6603)
         Assert.Equal(2 * PI / 3, f.length, 4)
         Near(line.startPoint, 6, 6.9282)
+        ' Over the second quadrant, line y = 6 leftward: the center (6.928,4) at PI/6 is off the arc.
+        line = Ln(20, 6, 0, 6)
+        Assert.Null(m.Fillet(New MyCurve(New PointF(0, 0), 10, PI / 2, PI), line, 2, -1))
+        Near(line.startPoint, 20, 6)
         ' Through (1,0), tangent to x = 0 walked downward: center (5,-3), contact (0,-3).
         line = Ln(0, 10, 0, -10)
         f = m.PointLineFillet(line, New PointF(1, 0), 5, True, 1)
