@@ -576,7 +576,7 @@ Public Class MyMaths
                 ' BT is the angle between the center line and the radius to the tangent point.
                 ' Example: o1 (0,0), o2 (4,0), r1 4 and r2 2 give PI/3, and counterclockwise
                 ' the tangent points are (2, 3.464) and (5, 1.732).
-                BT = Math.Acos(difR / lenObjs)
+                BT = Math.Acos((r1 - r2) / lenObjs)
             Else
                 BT = Math.Acos(sumR / lenObjs)
             End If
@@ -626,7 +626,7 @@ Public Class MyMaths
         r2 = Math.Abs(getR2)
 
         r3 = Math.Abs(r3)
-        If r1 + r2 + r3 = 0 Then
+        If r1 = 0 OrElse r2 = 0 OrElse r3 = 0 Then
             MsgBox("三个圆弧半径任意一个都不能为0或圆心重叠！")
             Return Nothing
         End If
@@ -712,7 +712,8 @@ Public Class MyMaths
 
             ' The contact with circle 1 lies on the line through cc1 and o3. Adding PI
             ' switches the end angle from the side facing away from cc1 to the side facing it.
-            If getR1 < 0 Then
+            ' This is applied when r1 was grown by r3 (the fillet touches circle 1 from outside).
+            If r1 > Math.Abs(getR1) Then
                 ang3 = ang3 + Math.PI
                 If ang3 > 2 * Math.PI Then ang3 -= 2 * Math.PI
             End If
@@ -1219,10 +1220,10 @@ Public Class MyMaths
         ' When the sorted angles differ by more than half a turn, the corner is measured the
         ' other way round. clockwise = -1 then sends the bisector below ang1 and makes the
         ' returned radius negative.
-        If ang3 > Math.PI Then
+        If ang3 > CSng(Math.PI) Then
             ang3 = 2 * Math.PI - ang3
             clockwise = -1
-        ElseIf ang3 = Math.PI Then
+        ElseIf ang3 = CSng(Math.PI) Then
             ' Opposite rays form no corner, so no fillet is made.
             Return Nothing
         End If
@@ -1318,6 +1319,8 @@ Public Class MyMaths
             ElseIf ang1 > 1.5 * Math.PI Then
                 ang1 -= 2 * Math.PI
                 If ang1 < c11.startAng OrElse ang1 > c11.endAng Then Return Nothing
+            Else
+                Return Nothing
             End If
         End If
         c11 = Nothing

@@ -98,6 +98,11 @@ Public Class MyMathsTests
         Assert.Equal(PI / 3, t(0), 4)
         Near(t(2), 2, 3.4641)
         Near(t(3), 5, 1.7321)
+        ' With r1 < r2, (0,0) r 2 and (4,0) r 4: acos(-2/4) = 2*PI/3, touching at (-1,1.732) and (2,3.464).
+        t = m.TwoCCTangent(1, False, New PointF(0, 0), New PointF(4, 0), 2, 4)
+        Assert.Equal(2 * PI / 3, t(0), 4)
+        Near(t(2), -1, 1.7321)
+        Near(t(3), 2, 3.4641)
         ' Inner tangent of (0,0) r 4 and (10,0) r 2: acos(6/10), touching at (2.4,3.2) and (8.8,-1.6).
         t = m.TwoCCTangent(2, False, New PointF(0, 0), New PointF(10, 0), 4, 2)
         Assert.Equal(Math.Acos(0.6) - PI, t(1), 4)
@@ -118,6 +123,8 @@ Public Class MyMathsTests
         Assert.Equal(PI, f.startAng, 4)
         Assert.Equal(1.5 * PI, f.endAng, 4)
         Assert.Equal(PI / 2, f.length, 4)
+        ' Opposite rays form no corner.
+        Assert.Null(m.Fillet(1, New PointF(0, 0), New PointF(5, 0), New PointF(-5, 0)))
         ' Crossing arcs (0,0) r 10 and (8,0) r 5, fillet 2: offset circles 8 and 3 meet at
         ' 8*(119/128, -0.36835) = (7.4375,-2.94679); it touches circle 2 at (7.0625,-4.91132) and
         ' circle 1 at (9.296875,-3.68349), 1.38218 rad apart.
@@ -126,6 +133,17 @@ Public Class MyMathsTests
         Near(f.startPoint, 7.0625, -4.91132)
         Near(f.endPoint, 9.296875, -3.68349)
         Assert.Equal(2 * 1.38218, f.length, 3)
+        ' Apart arcs (0,0) r 5 and (12,0) r 3, fillet 6 around circle 2: center (10.667,-2.687), 11 from
+        ' (0,0), touching circle 1 at 5/11 of it.
+        f = m.Fillet(New MyCurve(New PointF(0, 0), 5, 0, PI / 2), New MyCurve(New PointF(12, 0), 3, PI / 2, PI), 6)
+        Near(f.endPoint, 4.84848, -1.22155)
+        Assert.Equal(10.70725, f.length, 0.001)
+        ' Both negative, (0,0) r -10 and (12,0) r -6, fillet 1: center (7.333,5.217), 9 from (0,0),
+        ' touching circle 1 at 10/9 of it. A zero radius is refused with a box.
+        f = m.Fillet(New MyCurve(New PointF(0, 0), -10, 0, PI), New MyCurve(New PointF(12, 0), -6, 0, PI), 1)
+        Near(f.endPoint, 8.14815, 5.79721)
+        Assert.Single(CloseBoxes(Sub() f = m.Fillet(New MyCurve(New PointF(0, 0), 10, 0, PI), New MyCurve(New PointF(12, 0), 6, 0, PI), 0)))
+        Assert.Null(f)
         ' Arc (0,0) r 10 over the first quadrant and line x = 6 downward, fillet 2 on the
         ' center's side: center (4, 6.928), from the line at (6, 6.928) (angle 0) to the arc at PI/3.
         Dim line = Ln(6, 20, 6, 0)
@@ -136,6 +154,10 @@ Public Class MyMathsTests
         Near(f.endPoint, 5, 8.6603)
         Assert.Equal(2 * PI / 3, f.length, 4)
         Near(line.startPoint, 6, 6.9282)
+        ' Over the second quadrant, line y = 6 leftward: the center (6.928,4) at PI/6 is off the arc.
+        line = Ln(20, 6, 0, 6)
+        Assert.Null(m.Fillet(New MyCurve(New PointF(0, 0), 10, PI / 2, PI), line, 2, -1))
+        Near(line.startPoint, 20, 6)
         ' Through (1,0), tangent to x = 0 walked downward: center (5,-3), contact (0,-3).
         line = Ln(0, 10, 0, -10)
         f = m.PointLineFillet(line, New PointF(1, 0), 5, True, 1)
