@@ -1,5 +1,5 @@
 ' Stand-in for Excel's interop assembly: workbooks, worksheets, names, custom document properties
-' and shapes, kept in memory. Cell values and custom properties go to and from .xlsx through ClosedXML.
+' and shapes, kept in memory. Cell values, formulas and custom properties go to and from .xlsx through ClosedXML.
 
 Namespace Microsoft.Office.Interop.Excel
     Public Class Workbook
@@ -42,18 +42,26 @@ Namespace Microsoft.Office.Interop.Excel
         End Property
 
         Public Sub Close(Optional SaveChanges As Object = Nothing, Optional Filename As Object = Nothing)
-            If SaveChanges IsNot Nothing AndAlso CBool(SaveChanges) Then Save()
+            If SaveChanges IsNot Nothing AndAlso CBool(SaveChanges) Then
+                If Filename IsNot Nothing Then
+                    Dim full As String = IO.Path.GetFullPath(Excel.Application.FixPath(Filename))
+                    _Name = IO.Path.GetFileName(full) : _Path = IO.Path.GetDirectoryName(full)
+                End If
+                Save()
+            End If
             Excel.Application.Books.Remove(Me)
         End Sub
 
-        ''' <summary>Writes the cell values and custom properties to FullName as .xlsx.</summary>
+        ''' <summary>Writes the cell values, formulas and custom properties to FullName as .xlsx.</summary>
         Public Sub Save()
             If Path = "" Then Throw New COMException("The workbook has no file yet")
             Using x As New XLWorkbook
                 For Each sh In Worksheets.List
                     Dim ws = x.Worksheets.Add(sh.Name)
                     For Each kv In sh.Data
-                        If kv.Value.Value IsNot Nothing Then ws.Cell(Worksheet.RowOf(kv.Key), Worksheet.ColOf(kv.Key)).Value = XLCellValue.FromObject(kv.Value.Value)
+                        Dim c = ws.Cell(Worksheet.RowOf(kv.Key), Worksheet.ColOf(kv.Key))
+                        If kv.Value.Value IsNot Nothing Then c.Value = XLCellValue.FromObject(kv.Value.Value)
+                        If kv.Value.Formula IsNot Nothing Then c.FormulaA1 = kv.Value.Formula.Substring(1)
                     Next
                 Next
                 Dim cp As Object = x.CustomProperties
