@@ -50,10 +50,10 @@ Partial Public Class MyExcel
     End Function
     Public Sub CloseBook(WbName As String, Optional SaveAs As Boolean = False)
         If SaveAs Then
-            Dim FileN As String = myOpenFlDialog(WbName, "", "另存为", 0, 1, False)
+            Dim FileN As String = mySaveFlDialog(WbName, "", "另存为", 1)
             ' An empty dialog result closes the book without saving.
             If FileN > "" Then
-                xlApp.Workbooks(FileN).Close(True)
+                xlApp.Workbooks(WbName).Close(True, FileN)
             Else
                 xlApp.Workbooks(WbName).Close(False)
             End If
@@ -124,7 +124,7 @@ Partial Public Class MyExcel
                     tagSht.Rows(iMax + 1 & ":" & jMax).ClearContents '要动态计算 sRng
                 End If
             ElseIf ClearEnd = 2 Then
-                jMax = MaxNoBlank(Nothing, CopyRng)
+                jMax = MaxNoBlank(Nothing, CopyRng.EntireColumn)
                 If jMax > iMax Then
                     xlApp.Intersect(tagSht.Rows(iMax + 1 & ":" & jMax), CopyRng.EntireColumn).ClearContents
                 End If
@@ -379,9 +379,9 @@ L0:     MsgBox(Err.Description) : Err.Clear()
         Wb = Nothing
     End Sub
     Public Function GetColName(intcol As UInt16) As String
-        ' Valid for 1 to 702 (A to ZZ). E.g. 28 becomes 27, giving "A" & Chr(66) = "AB". From 703
-        ' on, the first letter passes Z.
-        intcol -= 1 : GetColName = IIf(intcol \ 26, Chr(64 + intcol \ 26), "") & Chr(65 + intcol Mod 26)
+        ' The last letter comes from the remainder and the letters before it from the quotient. E.g.
+        ' 28 becomes 27, giving GetColName(1) & Chr(66) = "AB", and 703 gives "AAA".
+        intcol -= 1 : GetColName = If(intcol \ 26 > 0, GetColName(intcol \ 26), "") & Chr(65 + intcol Mod 26)
     End Function
     ''' <summary>
     ''' Attaches to whichever Excel instance is registered as running, which need not be xlApp. With
@@ -595,10 +595,11 @@ L0:     MsgBox(Err.Description) : Err.Clear()
         If myRng Is Nothing Then Return SubtractRng
         SubtractRng = Rng1.Address
         myAddress = myRng.Address
+        tagSht = Rng1.Parent
         ' When the overlap is exactly one area of Rng1, it is cut out of the address text and the
         ' joining comma removed; e.g. "$A$1,$C$3,$E$5" minus "$C$3" gives "$A$1,$E$5".
-        If InStr(SubtractRng, myAddress) > 0 Then
-            SubtractRng = Replace(SubtractRng, myAddress, "")
+        If InStr("," & SubtractRng & ",", "," & myAddress & ",") > 0 Then
+            SubtractRng = Mid(Replace("," & SubtractRng & ",", "," & myAddress & ",", ","), 2)
             If InStr(SubtractRng, ",,") > 0 Then
                 SubtractRng = Replace(SubtractRng, ",,", ",")
             ElseIf Right(SubtractRng, 1) = "," Then
@@ -610,7 +611,6 @@ L0:     MsgBox(Err.Description) : Err.Clear()
             ' Each overlap area is removed in turn. Rows of Rng1 above and below it are kept
             ' whole, and in the overlap rows the parts beside it are kept row by row or cell by
             ' cell.
-            tagSht = Rng1.Parent
             For Each sRng In myRng.Areas
                 newRng = Nothing
                 i = RngBorder(Rng1)
@@ -667,7 +667,7 @@ L0:     MsgBox(Err.Description) : Err.Clear()
         Dim Hiv As String, RegKey As Microsoft.Win32.RegistryKey, myKey() As String
         For i = 0 To UBound(tagPath)
             locFlag = tagPath(i)
-            If locFlag = "\" Then tagPath(i) = Left(locFlag, Len(locFlag) - 1) '去除根目录
+            If Right(locFlag, 1) = "\" Then tagPath(i) = Left(locFlag, Len(locFlag) - 1) '去除根目录
             ' One UNC path turns on AllowNetworkLocations for the whole list.
             If Left(locFlag, 2) = "\\" Then w = True
         Next
@@ -684,8 +684,8 @@ L0:     MsgBox(Err.Description) : Err.Clear()
         End If
         RegKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(myTrustedLoc) '取子目录
         If RegKey IsNot Nothing Then
-            myKey = RegKey.GetSubKeyNames()
             For j = 0 To UBound(tagPath)
+                myKey = RegKey.GetSubKeyNames()
                 EmptYn = False : i = 0 : iValue = -1 : locFlag = tagPath(j)
                 For Each RConfig In myKey
                     ' Picks the lowest unused LocationN number. E.g. with Location0, Location1 and
@@ -696,10 +696,8 @@ L0:     MsgBox(Err.Description) : Err.Clear()
                     RetValue = UCase(My.Computer.Registry.GetValue(locKey, "Path", Nothing))
                     If RetValue > "" Then
                         If Right(RetValue, 1) = "\" Then RetValue = Left(RetValue, Len(RetValue) - 1)
-                        ' The stored path is upper-cased and stripped of its trailing backslash,
-                        ' but locFlag is not. Paths must be passed that way to be found; otherwise
-                        ' they are added again.
-                        If locFlag = RetValue Then
+                        ' Both paths are compared upper-cased and without a trailing backslash.
+                        If UCase(locFlag) = RetValue Then
                             EmptYn = True
                             If AllowSubfolders Then
                                 If My.Computer.Registry.GetValue(locKey, "AllowSubfolders", Nothing) <> 1 Then My.Computer.Registry.SetValue(locKey, "AllowSubfolders", 1)
@@ -708,7 +706,7 @@ L0:     MsgBox(Err.Description) : Err.Clear()
                         End If
                         ' A stored parent folder covers the path only when its AllowSubfolders is
                         ' 1.
-                        If InStr(locFlag, RetValue) > 0 Then
+                        If InStr(UCase(locFlag), RetValue & "\") = 1 Then
                             If My.Computer.Registry.GetValue(locKey, "AllowSubfolders", Nothing) = 1 Then EmptYn = True : Exit For
                         End If
                     End If

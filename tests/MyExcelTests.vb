@@ -54,7 +54,15 @@ Public Class MyExcelTests
         Sheet1(App.Workbooks.Open(f)).Range("A1").Value = 2
         CloseBoxes(Sub() X.CloseBook("c.xlsx", True))
         Assert.Equal(0, App.Workbooks.Count)
-        Assert.Equal(1.0, Sheet1(App.Workbooks.Open(f)).Range("A1").Value)
+        Dim sh = Sheet1(App.Workbooks.Open(f))
+        Assert.Equal(1.0, sh.Range("A1").Value)
+        ' Save As B/new.xlsx: the book is written there and closed.
+        sh.Range("A1").Value = 4 : sh.Range("A2").Value = "=A1*2"
+        Dim nf = Path.Combine(Directory.CreateDirectory(Path.Combine(Dir, "B")).FullName, "new.xlsx")
+        CloseBoxes(Sub() X.CloseBook("c.xlsx", True), DialogResult.OK, nf)
+        Assert.Equal(0, App.Workbooks.Count)
+        sh = Sheet1(App.Workbooks.Open(nf))
+        Assert.Equal(4.0, sh.Range("A1").Value) : Assert.True(sh.Range("A2").HasFormula)
     End Sub
 
     <Fact> Sub CopyCell_TrimsTextToFirstCellAndCopiesColours()
@@ -84,6 +92,10 @@ Public Class MyExcelTests
         Assert.Equal(8L, X.CopyRng(s.Range("A1:C10"), 2, t, ClearEnd:=1, reType:=1))
         Assert.Equal(1.0, t.Range("B1").Value) : Assert.Equal(8.0, t.Range("D8").Value)
         Assert.Equal(5.0, t.Range("E8").Value) : Assert.Null(t.Range("E9").Value)   ' rows 9:11 cleared
+        ' ClearEnd 2 clears the target columns below the copy, down to their last filled row.
+        t.Range("E5:G15").Value = "old" : t.Range("H15").Value = "keep"
+        X.CopyRng(s.Range("A1:C10"), t.Range("E5"), , True, False, 2)
+        Assert.Equal(8.0, t.Range("G11").Value) : Assert.Null(t.Range("G15").Value) : Assert.Equal("keep", t.Range("H15").Value)
     End Sub
 
     <Fact> Sub CopyShape_ReplacesShapeOnOtherSheetInsideMergeArea()
@@ -128,18 +140,22 @@ Public Class MyExcelTests
         Try
             X.EnableVBA()
             Assert.Equal(1, My.Computer.Registry.GetValue("HKEY_CURRENT_USER\" & baseKey & "\Security", "AccessVBOM", 0))
-            ' The new path takes the lowest free LocationN; the others stay.
+            ' Each new path takes the lowest free LocationN; the others stay.
             Dim loc = "HKEY_CURRENT_USER\" & baseKey & "\Security\Trusted Locations"
             My.Computer.Registry.SetValue(loc & "\Location0", "Path", "C:\A")
             My.Computer.Registry.SetValue(loc & "\Location2", "Path", "C:\B")
             App.AutomationSecurity = Microsoft.Office.Core.MsoAutomationSecurity.msoAutomationSecurityForceDisable
-            X.TrustedLoc("Excel", {"D:\NEW"})
+            X.TrustedLoc("Excel", {"D:\NEW", "H:\TWO"})
             Assert.Equal("D:\NEW", My.Computer.Registry.GetValue(loc & "\Location1", "Path", Nothing))
+            Assert.Equal("H:\TWO", My.Computer.Registry.GetValue(loc & "\Location3", "Path", Nothing))
             Assert.Equal("C:\A", My.Computer.Registry.GetValue(loc & "\Location0", "Path", Nothing))
             Assert.Null(My.Computer.Registry.GetValue(loc & "\Location1", "AllowSubfolders", Nothing))
-            X.TrustedLoc("Excel", {"D:\NEW"}, True)   ' found again: only AllowSubfolders is set
+            ' Found again in any case and with a trailing "\": only AllowSubfolders is set. Then a
+            ' subfolder is covered, but D:\NEWX is not.
+            X.TrustedLoc("Excel", {"d:\new\", "D:\NEW\SUB", "D:\NEWX"}, True)
             Assert.Equal(1, My.Computer.Registry.GetValue(loc & "\Location1", "AllowSubfolders", 0))
-            Assert.Equal(3, Microsoft.Win32.Registry.CurrentUser.OpenSubKey(loc.Substring(18)).SubKeyCount)
+            Assert.Equal("D:\NEWX", My.Computer.Registry.GetValue(loc & "\Location4", "Path", Nothing))
+            Assert.Equal(5, Microsoft.Win32.Registry.CurrentUser.OpenSubKey(loc.Substring(18)).SubKeyCount)
             Assert.Equal(Microsoft.Office.Core.MsoAutomationSecurity.msoAutomationSecurityForceDisable, App.AutomationSecurity)
         Finally
             Microsoft.Win32.Registry.CurrentUser.DeleteSubKeyTree("Software\Microsoft\Office", False)
@@ -160,7 +176,7 @@ Public Class MyExcelTests
     End Sub
 
     <Fact> Sub GetColName_LettersOfColumns()
-        Assert.Equal({"A", "Z", "AB", "ZZ"}, {X.GetColName(1), X.GetColName(26), X.GetColName(28), X.GetColName(702)})
+        Assert.Equal({"A", "Z", "AB", "ZZ", "AAA", "XFD"}, {X.GetColName(1), X.GetColName(26), X.GetColName(28), X.GetColName(702), X.GetColName(703), X.GetColName(16384)})
     End Sub
 
     <Fact> Sub InsertPic_FitsOrShrinksPictureAndKeepsProtection()
@@ -241,7 +257,8 @@ Public Class MyExcelTests
     <Fact> Sub SubtractRng_ByAddressTextOrByAreas()
         Dim sh = Sheet1()
         sh.Range("A1:E5").Value = 1
-        Assert.Equal("$A$1,$E$5", X.SubtractRng(sh.Range("$A$1,$C$3,$E$5"), sh.Range("C3")))
+        Assert.Equal("$A$1,$E$5", X.SubtractRng(sh.Range("$A$1,$C$3,$E$5"), sh.Range("C3"), 1).Address)
+        Assert.Equal("$B$12", X.SubtractRng(sh.Range("$B$1,$B$12"), sh.Range("B1")))   ' a whole area only
         Assert.Equal("$A$1:$C$1,$A$3:$C$3,$A$2,$C$2", X.SubtractRng(sh.Range("A1:C3"), sh.Range("B2"), 1).Address)
         Assert.Equal("", X.SubtractRng(sh.Range("A1"), sh.Range("B2")))
     End Sub

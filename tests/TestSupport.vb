@@ -2,8 +2,9 @@
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 Module TestSupport
-    ''' <summary>Runs an action that may show modal boxes and closes each box it shows; returns their titles.</summary>
-    Function CloseBoxes(action As Action, Optional answer As DialogResult = DialogResult.Cancel) As List(Of String)
+    ''' <summary>Runs an action that may show modal boxes and closes each box it shows; returns their titles.
+    ''' A file name given is typed into a file dialog before OK.</summary>
+    Function CloseBoxes(action As Action, Optional answer As DialogResult = DialogResult.Cancel, Optional fileName As String = Nothing) As List(Of String)
         Dim titles As New List(Of String), done As Boolean
         Dim closer As New Thread(Sub()
                                      Dim until As Date = Now.AddSeconds(60)
@@ -16,6 +17,7 @@ Module TestSupport
                                                               ' Mono's file dialogs take a choice only through their OK button
                                                               ' (closing the form cancels them), so OK presses the accept button.
                                                               If answer = DialogResult.OK AndAlso f.AcceptButton IsNot Nothing Then
+                                                                  If fileName IsNot Nothing Then f.Controls.OfType(Of ComboBox).ToList().ForEach(Sub(c) c.Text = fileName)
                                                                   f.AcceptButton.PerformClick()
                                                               Else
                                                                   f.DialogResult = answer
