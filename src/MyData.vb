@@ -502,7 +502,7 @@ Public Class MyData
             '''''''''''''''''''''''''''''''''''''''
             '备份表，创建表和索引
         ElseIf what = 1 OrElse what = 3 Then
-            tmpSTR = "select * into [" + tblName2 + " ] from [" + tblName1 + "]"
+            tmpSTR = "select * into [" + tblName2 + "] from [" + tblName1 + "]"
             cmdCommand = New OleDbCommand(tmpSTR, oneConn)
             Try
                 cmdCommand.ExecuteReader.Close()
