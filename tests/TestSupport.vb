@@ -40,6 +40,13 @@ Module TestSupport
         Return titles
     End Function
 
+    ''' <summary>Runs a call that shows a message box only on a fault; fails on a box rather than waiting.</summary>
+    Function NoBox(f As Func(Of Object)) As Object
+        Dim result As Object = Nothing
+        Assert.Empty(CloseBoxes(Sub() result = f()))
+        Return result
+    End Function
+
     ''' <summary>A new empty folder under the temporary folder.</summary>
     Function NewFolder() As String
         Dim p As String = Path.Combine(Path.GetTempPath(), "zt" & Guid.NewGuid().ToString("N").Substring(0, 8))

@@ -3,13 +3,6 @@ Public Class ZipAndAdoTests
         Return New ZENSATEC.MyExcel(New Microsoft.Office.Interop.Excel.Application)
     End Function
 
-    ' Runs a call that shows a message box only on a fault; fails on a box rather than waiting.
-    Private Shared Function NoBox(f As Func(Of Object)) As Object
-        Dim result As Object = Nothing
-        Assert.Empty(CloseBoxes(Sub() result = f()))
-        Return result
-    End Function
-
     ' S1: B2 5, C2 "a", B3 7; S2: A1 "x"; the custom property Tag = "abc".
     Private Shared Function NewBook() As String
         Dim f As String = Path.Combine(NewFolder(), "t.xlsx")
