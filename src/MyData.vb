@@ -62,6 +62,7 @@ Public Class MyData
                     Case Else
                         '不支持
                         MsgBox("数据类型未处理，请联系开发人员。")
+                        ftype = OleDbType.Variant
                 End Select
                 field.Add(rd.GetName(iRow), ftype)
             Next
@@ -249,6 +250,10 @@ Public Class MyData
                     retRecords = New List(Of Int64)
                 Case "System.Single"
                     retRecords = New List(Of Single)
+                Case "System.Double"
+                    retRecords = New List(Of Double)
+                Case "System.Decimal"
+                    retRecords = New List(Of Decimal)
                 Case "System.DateTime"
                     retRecords = New List(Of DateTime)
                 Case Else
@@ -279,8 +284,8 @@ Public Class MyData
         rd.Close()
         rd = Nothing
         '如果FieldCount大于1，还要准备一个table出来，绑定到了gridview里，方便指定定位，否则menu的datasource要用一个datarelation定位，用datatable
-        If FieldCount > 1 Then
-            Dim cmdAdapter As New OleDbDataAdapter("select " & fields & " from " & tblName, oneConn)
+        If FieldCount > 1 AndAlso table IsNot Nothing Then
+            Dim cmdAdapter As New OleDbDataAdapter("select " & fields & " from [" & tblName & "]", oneConn)
             cmdAdapter.Fill(table)
         End If
 
@@ -322,7 +327,7 @@ Public Class MyData
                 Dim rd As OleDbDataReader        '记录读取器
 
                 If content1 > "" Then
-                    tmpSTR = "Select " + fields + " from [" + tblName + "] where " + content1
+                    tmpSTR = "Select " + If(what = 5, "COUNT(*)", fields) + " from [" + tblName + "] where " + content1
                 Else
                     '所有记录
                     If what = 5 Then
@@ -400,7 +405,8 @@ Public Class MyData
                         rd.Close()
                         rd = Nothing
                     Catch ex As Exception
-
+                        If rd IsNot Nothing Then rd.Close()
+                        result = Nothing
                     End Try
                 End If
                 ''''''''''''''''''''''''''''''''''''''''''''''''''
@@ -417,7 +423,7 @@ Public Class MyData
 
                         Dim updateData As String = "", updateFields() As String, updateValues() As String
                         updateFields = Split(fields, ",")
-                        updateValues = Split(content1, ",")
+                        updateValues = Regex.Split(content1, ",(?=(?:[^']*'[^']*')*[^']*$)")
                         Dim i As UInt16
                         For i = 0 To UBound(updateFields)
                             updateData += "," + updateFields(i) + "=" + updateValues(i)
@@ -430,17 +436,19 @@ Public Class MyData
                         tmpSTR2 = "Update [" & tblName & "] set " & updateData & " where " & content2
                         cmdCommand.CommandText = tmpSTR2
                         Try
-                            cmdCommand.ExecuteNonQuery()
+                            If cmdCommand.ExecuteNonQuery() = 0 Then result = False
                         Catch ex2 As Exception
                             result = False
                         End Try
+                    Else
+                        result = False
                     End If
                 End Try
 
             Case 4   '更新,更新失败时再插入
                 Dim updateData2 As String = ""
                 Dim updateFields2() As String = Split(fields, ",")
-                Dim updateValues2() As String = Split(content1, ",")
+                Dim updateValues2() As String = Regex.Split(content1, ",(?=(?:[^']*'[^']*')*[^']*$)")
                 Dim i2 As UInt16
                 For i2 = 0 To UBound(updateFields2)
                     updateData2 += "," + updateFields2(i2) + "=" + updateValues2(i2)
@@ -452,7 +460,7 @@ Public Class MyData
                 cmdCommand = New OleDbCommand(tmpSTR, oneConn)
                 result = True
                 Try
-                    cmdCommand.ExecuteNonQuery()
+                    If cmdCommand.ExecuteNonQuery() = 0 Then Throw New DataException("No record where " & content2)
                 Catch ex As Exception
                     Dim tmpSTR2 As String
                     tmpSTR2 = "Insert into [" & tblName & "] (" & fields & ") values (" & content1 & ")"
@@ -494,7 +502,7 @@ Public Class MyData
             tmpSTR = "select * from [" + tblName1 + "]"
             cmdCommand = New OleDbCommand(tmpSTR, oneConn)
             Try
-                cmdCommand.ExecuteReader()
+                cmdCommand.ExecuteReader().Close()
                 result = True
             Catch ex As Exception
 

@@ -89,6 +89,7 @@ Public Class MyDataTests
         Dim d As New ZENSATEC.MyData, conn = Connect(NewDb()), t As New DataTable
         ' Text is upper-cased; rows come in key order. A closed connection is closed again.
         Assert.Equal({"NUT", "BOLT", "HOOK"}, CType(d.GetFieldsData(conn, "Parts", "Name"), List(Of String)))
+        Assert.Equal({0.2, 0.5, 1.5}, CType(d.GetFieldsData(conn, "Parts", "Price"), List(Of Double)))
         Dim two As Dictionary(Of Object, Object) = d.GetFieldsData(conn, "Parts", "Code,Name")
         Assert.Equal({"NUT", "BOLT", "HOOK"}, {two(7L), two(12L), two(30L)})
         Assert.Equal(3, two.Count)
@@ -98,6 +99,8 @@ Public Class MyDataTests
         Assert.Equal({7L, 12L, 30L}, CType(d.GetFieldsData(conn, "Parts", "Code,Name,Qty", t), List(Of Long)))
         Assert.Equal({3, 3}, {t.Rows.Count, t.Columns.Count})
         Assert.Equal(ConnectionState.Open, conn.State)
+        ' Without a table, only the list.
+        Assert.Equal({7L, 12L, 30L}, CType(d.GetFieldsData(conn, "Parts", "Code,Name,Qty"), List(Of Long)))
     End Sub
 
     <Fact>
@@ -112,6 +115,7 @@ Public Class MyDataTests
         Dim table As DataTable = d.RecordMethod(0, conn, "Parts", "Code,Name", "Qty>50", , 4)
         Assert.Equal({"7 nut", "12 bolt"}, table.Rows.Cast(Of DataRow).Select(Function(r) String.Join(" ", r.ItemArray)))
         Assert.Equal(3L, d.RecordMethod(0, conn, "Parts", "*", "", , 5))
+        Assert.Equal(2L, d.RecordMethod(0, conn, "Parts", "Name", "Qty>50", , 5))
         Assert.Equal(250L, d.RecordMethod(0, conn, "Parts", "Qty", "", , 7))
         Dim reader = d.RecordMethod(0, conn, "Parts", "Name", "Code=30", , 8)
         Assert.True(reader.Read())
@@ -120,9 +124,12 @@ Public Class MyDataTests
         Assert.True(d.RecordMethod(1, conn, "Parts", "Code,Name,Qty,Price", "50,'pin',10,0.05"))
         Assert.True(d.RecordMethod(1, conn, "Parts", "Code,Name,Qty,Price", "7,'nut M6',260,0.25", "Code=7"))
         Assert.True(d.RecordMethod(4, conn, "Parts", "Qty", "300", "Code=12"))
+        ' A taken key with no content2 fails; an update that finds no row inserts instead.
+        Assert.False(d.RecordMethod(1, conn, "Parts", "Code,Name", "12,'x'"))
+        Assert.True(d.RecordMethod(4, conn, "Parts", "Code,Name,Qty,Price", "60,'peg',5,0.1", "Code=60"))
         Assert.True(d.RecordMethod(2, conn, "Parts", "", "Code=30"))
         Assert.False(d.RecordMethod(2, conn, "None", "", "Code=30"))
-        Assert.Equal({"7 nut M6 260 0.25", "12 bolt 300 0.5", "50 pin 10 0.05"}, Rows(db))
+        Assert.Equal({"7 nut M6 260 0.25", "12 bolt 300 0.5", "50 pin 10 0.05", "60 peg 5 0.1"}, Rows(db))
     End Sub
 
     <Fact>

@@ -20,6 +20,7 @@ Public Enum OleDbType
     [Double] = 5
     [Date] = 7
     [Boolean] = 11
+    [Variant] = 12
     BigInt = 20
     Numeric = 131
     VarChar = 200
