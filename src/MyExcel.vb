@@ -180,8 +180,9 @@ Partial Public Class MyExcel
 
                 Conn.Provider = "Microsoft.ACE.OLEDB.12.0"
                 ' HDR=NO treats the first row as data rather than column names, so addresses match
-                ' sheet rows. IMEX=1 reads mixed-type columns as text.
-                Conn.ConnectionString = "Data Source=" & FileN & ";Extended Properties='Excel 12.0 Xml;HDR=NO;IMEX=1';"
+                ' sheet rows. IMEX=1 reads mixed-type columns as text; it opens the file read-only, so
+                ' it is left out when NewValue is to be written.
+                Conn.ConnectionString = "Data Source=" & FileN & ";Extended Properties='Excel 12.0 Xml;HDR=NO" & If(NewValue Is Nothing, ";IMEX=1", "") & "';"
                 Conn.Open()
                 ' TagInfo and ShtN may each be a scalar or an array. A scalar is repeated to the
                 ' other's length; two arrays are paired by index and must be equally long.
@@ -246,8 +247,10 @@ Partial Public Class MyExcel
                     DirectAccess = XValue
                 End If
                 ' The write goes only to the first field of the last query's recordset. For a text
-                ' field, NewValue is converted to String first.
+                ' field, NewValue is converted to String first. GetRows left the recordset at its end,
+                ' so it goes back to the first record.
                 If NewValue IsNot Nothing Then
+                    rst.MoveFirst()
                     If TypeName(rst.Fields(0).Value) = "String" Then
                         If TypeName(NewValue) <> "String" Then
                             rst.Fields(0).Value = CStr(NewValue)
@@ -355,6 +358,8 @@ Partial Public Class MyExcel
         Rng = Nothing : BkObj = Nothing
         Exit Function
 L0:     MsgBox(Err.Description) : Err.Clear()
+        If rst IsNot Nothing AndAlso rst.State > 0 Then rst.Close()
+        If Conn IsNot Nothing AndAlso Conn.State > 0 Then Conn.Close()
         rst = Nothing : Conn = Nothing : DirectAccess = Nothing : BkObj = Nothing
     End Function
     Public Sub EnableVBA()

@@ -6,7 +6,8 @@
 ' - An Excel file (Extended Properties 'Excel ...;HDR=NO'): "select * from [Sheet$B2:C3]" reads
 '   that range, "select * from [Sheet$]" the sheet's used range, with no header row, handed on to
 '   ClosedXML. Fields are those of the first record; Update writes the changed ones back into the
-'   cells and saves the file.
+'   cells and saves the file, refused where the connection has IMEX=1 (which opens it read-only).
+' - GetRows leaves the recordset at its end (EOF), where Fields fails until MoveFirst.
 
 Public Enum ObjectStateEnum
     adStateClosed = 0
@@ -35,7 +36,7 @@ Public Class Connection
             Return If(Db Is Nothing AndAlso Book Is Nothing, ObjectStateEnum.adStateClosed, ObjectStateEnum.adStateOpen)
         End Get
     End Property
-    Friend Db As SqliteConnection, Book As XLWorkbook
+    Friend Db As SqliteConnection, Book As XLWorkbook, [ReadOnly] As Boolean
 
     Shared Sub New()
         SqliteFunction.RegisterFunction(GetType(CStrFunction))
@@ -45,6 +46,7 @@ Public Class Connection
         Dim source As String = Regex.Match(ConnectionString, "Data Source=([^;]*)", RegexOptions.IgnoreCase).Groups(1).Value
         If Regex.IsMatch(ConnectionString, "Extended Properties=['""]?Excel", RegexOptions.IgnoreCase) Then
             Book = New XLWorkbook(source)
+            [ReadOnly] = Regex.IsMatch(ConnectionString, "IMEX=1", RegexOptions.IgnoreCase)
         Else
             Db = New SqliteConnection("Data Source=" & source & ";FailIfMissing=True")
             Db.Open()
@@ -60,7 +62,7 @@ End Class
 
 Public Class Recordset
     Private Conn As Connection, Range As IXLRange, Lock As LockTypeEnum, FieldCount As Integer
-    Friend Rows As List(Of Object()), Changed As New HashSet(Of Integer)
+    Friend Rows As List(Of Object()), Changed As New HashSet(Of Integer), AtEnd As Boolean
 
     Public ReadOnly Property State As ObjectStateEnum
         Get
@@ -92,7 +94,7 @@ Public Class Recordset
                 Loop
             End Using
         End If
-        Rows = found : Changed.Clear()
+        Rows = found : Changed.Clear() : AtEnd = False
     End Sub
 
     ''' <summary>All records as a 0-based array (field, record), as ADO gives it.</summary>
@@ -104,19 +106,24 @@ Public Class Recordset
                 result(f, r) = Rows(r)(f)
             Next
         Next
+        AtEnd = True
         Return result
     End Function
 
+    Public Sub MoveFirst()
+        AtEnd = False
+    End Sub
+
     Public ReadOnly Property Fields(Index As Object) As Field
         Get
-            If Rows.Count = 0 Then Throw New InvalidOperationException("Either BOF or EOF is True, or the current record has been deleted.")
+            If Rows.Count = 0 OrElse AtEnd Then Throw New InvalidOperationException("Either BOF or EOF is True, or the current record has been deleted.")
             Return New Field(Me, CInt(Index))
         End Get
     End Property
 
     ''' <summary>Writes the first record's changed fields back into their cells and saves the file.</summary>
     Public Sub Update()
-        If Range Is Nothing OrElse Lock = LockTypeEnum.adLockReadOnly OrElse Lock = LockTypeEnum.adLockUnspecified Then
+        If Range Is Nothing OrElse Conn.ReadOnly OrElse Lock = LockTypeEnum.adLockReadOnly OrElse Lock = LockTypeEnum.adLockUnspecified Then
             Throw New InvalidOperationException("Current Recordset does not support updating.")
         End If
         For Each f As Integer In Changed
