@@ -393,8 +393,8 @@ Public Class MyMaths
         ' Nothing entries are removed from the caller's own list.
         objs.RemoveAll(Function(m As MyCurve) m Is Nothing)
         ' The file is shortFileName plus an index and ".dxf" in the Personal folder, starting
-        ' at index 0. Any exception while writing, such as the file being held open, moves to
-        ' the next index.
+        ' at index 0. An exception while writing a file that is there already, such as one held
+        ' open, moves to the next index; any other ends the export with False.
         Do
             Try
                 path1 = excelFile & index & ".dxf"
@@ -461,6 +461,7 @@ Public Class MyMaths
                 End Try
 
             Catch ex As Exception
+                If Not IO.File.Exists(path1) Then Return False
                 index += 1
                 Continue Do
             End Try
@@ -1395,9 +1396,11 @@ Public Class MyMaths
             Return Nothing
         Else
             cc = LinesIntersection(A, B)
+            ' Parallel bisectors also give (0, 0); it is the center when both bisectors pass through it.
+            Dim atOrigin As Boolean = A(2) = 0 AndAlso B(2) = 0
             A = Nothing
             B = Nothing
-            If cc.IsEmpty = False Then
+            If cc.IsEmpty = False OrElse atOrigin Then
                 Dim r As Single
                 Dim ang1, ang2 As Single
 

@@ -216,6 +216,8 @@ Public Class MyMathsTests
         Near(c.center, 6, 6)
         Assert.Equal(5, c.radius, 4)
         Assert.Null(m.ThreePointCircle(New PointF(1, 1), New PointF(2, 2), New PointF(3, 3), False))
+        ' A center at (0, 0), where LinesIntersection also answers parallel lines.
+        Near(m.ThreePointCircle(New PointF(5, 0), New PointF(0, -5), New PointF(-5, 0), False).center, 0, 0)
     End Sub
 
     <Fact>
@@ -350,6 +352,8 @@ Public Class MyMathsTests
         IO.File.Delete(file)
         Assert.Equal({"0", "SECTION", "2", "ENTITIES", "0", "LINE", "8", "0", "10", "0", "20", "0", "11", "10", "21", "0",
                       "0", "ARC", "8", "0", "10", "10", "20", "5", "40", "5", "50", "-90", "51", "0", "0", "ENDSEC", "0", "EOF"}, lines)
+        ' A folder that isn't there: False, not a retry for every index.
+        Assert.False(m.ExportDXF(objs, name & "/none/x"))
     End Sub
 End Class
 
