@@ -34,6 +34,7 @@ Partial Public Class MyNormal
         End If
         Dim myM As New ManagementObjectSearcher(sSpell)
         objMOC = myM.Get()
+        what = ""
         For Each objManagementObject In objMOC
             ' Only network adapters are filtered by IPEnabled; disk and processor rows are all
             ' considered.
@@ -144,14 +145,14 @@ Partial Public Class MyNormal
             ClipCursorBynum(0)
         Else
             Dim mRECT As RECT
-            ' Half the difference between outer and client size is trimmed from each side. Width
-            ' 816 with client 800 gives 8. The Double result is rounded when stored in an Integer.
+            ' Half the difference between outer and client width is trimmed from each side and the
+            ' bottom; the title bar is in the rest of the height, above the client area. Width 816
+            ' with client 800 gives 8. The Double result is rounded when stored in an Integer.
             Dim BoderW As Integer = (frm.Width - frm.ClientSize.Width) / 2
             mRECT.Left = frm.Left + BoderW
             mRECT.Right = frm.Right - BoderW
-            BoderW = (frm.Height - frm.ClientSize.Height) / 2
-            mRECT.Top = frm.Top + BoderW
             mRECT.Bottom = frm.Bottom - BoderW
+            mRECT.Top = mRECT.Bottom - frm.ClientSize.Height
             ClipCursor(mRECT)
         End If
     End Sub

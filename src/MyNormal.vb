@@ -245,7 +245,6 @@ Partial Public Class MyNormal
 	End Function
 	Public Function TWOtoOne(ByVal twoD As Object, ByVal NO As Short)
 		'将二维数组某行(NO>0)或列(NO<0)转变成一维数组
-		On Error Resume Next
 		Dim n As UShort, indx As UInteger
 		Dim Otype As UShort, step_s As Integer
 		Dim oneArr() As Object

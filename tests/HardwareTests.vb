@@ -11,8 +11,8 @@ Public Class HardwareTests
     <Fact>
     Sub GetHardwareIDGivesThisMachinesDiskCpuMacAndIp()
         Dim serials = Directory.GetDirectories("/sys/block").Where(Function(d) File.Exists(d & "/serial")).Select(Function(d) File.ReadAllText(d & "/serial").Trim())
-        ' With no serial at all, the text asked with comes back.
-        Assert.Equal(If(serials.FirstOrDefault(Function(s) s > ""), "disk"), n.GetHardwareID("disk"))
+        ' With no serial at all, "" comes back.
+        Assert.Equal(If(serials.FirstOrDefault(Function(s) s > ""), ""), n.GetHardwareID("disk"))
 
         ' ProcessorId: CPUID's feature flags (bit 0 fpu), then family, model and stepping.
         Dim cpu = File.ReadAllText("/proc/cpuinfo")

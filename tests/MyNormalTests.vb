@@ -76,6 +76,8 @@ Public Class MyNormalTests
         Dim b As Array = Array.CreateInstance(GetType(Object), {2, 2}, {1, 1})
         b.SetValue("p", 1, 2) : b.SetValue("q", 2, 2)
         Assert.Equal(New Object() {"P", "Q"}, m.TWOtoOne(b, 2))
+        ' A row or column that isn't there fails rather than giving blanks.
+        Assert.Throws(Of IndexOutOfRangeException)(Function() m.TWOtoOne(b, 3))
     End Sub
 
     <Fact> Sub TyreDin_ReadsTheRimSize()
