@@ -634,7 +634,7 @@ Public Class MyMaths
 
         Dim l2c1 As PointF = cc1
         Dim l2c2 As PointF = cc2
-        Dim len As Single = Math.Round(LineLenAndAng(l2c1, l2c2), 3) '圆心的距离
+        Dim len As Single = Math.Round(LineLenAndAng(l2c1, l2c2), DP3) '圆心的距离
         Dim sumR As Single = r1 + r2
         Dim difR As Single = Math.Abs(r1 - r2)
         Dim msg As String = ""
@@ -1265,9 +1265,9 @@ Public Class MyMaths
         If st > es Then st -= 2 * Math.PI
         If Math.Abs(st - es) > Math.PI Then
             If st = 0 Then
-                st = 6.2831855
+                st = 2 * Math.PI
             ElseIf es = 0 Then
-                es = 6.2831855
+                es = 2 * Math.PI
             End If
         End If
         Return New MyCurve(ip3, clockwise * cr, st, es)
@@ -1315,7 +1315,7 @@ Public Class MyMaths
         ' full turn, and one above 1.5*PI as negative, to match arcs stored across angle 0.
         If ang1 < c11.startAng OrElse ang1 > c11.endAng Then
             If ang1 = 0 Then
-                ang1 = 6.2831855
+                ang1 = 2 * Math.PI
                 If ang1 < c11.startAng OrElse ang1 > c11.endAng Then Return Nothing
             ElseIf ang1 > 1.5 * Math.PI Then
                 ang1 -= 2 * Math.PI
@@ -1455,14 +1455,14 @@ Public Class MyMaths
                     LT += len
                     ' The running length is rounded to 3 decimals, so an exact match with
                     ' getLen counts as a cut at a joint.
-                    LT = Math.Round(LT, 3)
+                    LT = Math.Round(LT, DP3)
                     If LT = getLen Then
                         rang = True
                     ElseIf LT > getLen Then
                         rang = True
                         ' LT becomes the distance into this curve at which it is cut. The part
                         ' beyond goes into Objs2, and the curve itself is shortened in place.
-                        LT = Math.Round(len - (LT - getLen), 3)
+                        LT = Math.Round(len - (LT - getLen), DP3)
                         Dim clockwise As Boolean
                         If otg2.type = 2 Then
                             If reverse Then
@@ -1479,7 +1479,7 @@ Public Class MyMaths
                                 otg2.startAng = otg2.endAng - ang
                             End If
                         Else
-                            If reverse Then LT = Math.Round(otg2.length - LT, 3)
+                            If reverse Then LT = Math.Round(otg2.length - LT, DP3)
                             Dim pt1 As New PointF
                             pt1.X = otg2.startPoint.X + LT * Math.Cos(otg2.Angle)
                             pt1.Y = otg2.startPoint.Y + LT * Math.Sin(otg2.Angle)
