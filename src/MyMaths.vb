@@ -114,11 +114,10 @@ Public Class MyMaths
             B = 1
             C = -p1.Y
         Else '第二种情况
-            Dim TangentAngle As Single = (p2.Y - p1.Y) / (p2.X - p1.X)
-            Dim aa As Single = p1.Y - TangentAngle * p1.X
-            A = TangentAngle
+            Dim slope As Single = (p2.Y - p1.Y) / (p2.X - p1.X)
+            A = slope
             B = -1
-            C = aa
+            C = p1.Y - slope * p1.X
         End If
 
         ' Moving C by |dis| * Sqrt(A^2 + B^2) shifts the line |dis| units along its normal. A
@@ -388,7 +387,7 @@ Public Class MyMaths
     Friend Function ExportDXF(ByVal objs As List(Of MyCurve), ByVal shortFileName As String) As Boolean
 
         Dim path1 As String = Environment.GetFolderPath(Environment.SpecialFolder.Personal)
-        Dim excelFile As String = IO.Path.Combine(path1, Convert.ToString(shortFileName))
+        Dim excelFile As String = IO.Path.Combine(path1, shortFileName)
         Dim index As UInt16
         ' Nothing entries are removed from the caller's own list.
         objs.RemoveAll(Function(m As MyCurve) m Is Nothing)
@@ -632,9 +631,7 @@ Public Class MyMaths
             Return Nothing
         End If
 
-        Dim l2c1 As PointF = cc1
-        Dim l2c2 As PointF = cc2
-        Dim len As Single = Math.Round(LineLenAndAng(l2c1, l2c2), DP3) '圆心的距离
+        Dim len As Single = Math.Round(LineLenAndAng(cc1, cc2), DP3) '圆心的距离
         Dim sumR As Single = r1 + r2
         Dim difR As Single = Math.Abs(r1 - r2)
         Dim msg As String = ""
@@ -720,7 +717,7 @@ Public Class MyMaths
             End If
 
             Dim ang4 As Single
-            LineLenAndAng(l2c2, o3, ang4)
+            LineLenAndAng(cc2, o3, ang4)
             ' Adding PI makes the start angle point from o3 toward cc2 instead of away from
             ' it. This is applied when the second radius is negative or smaller than r3.
             If getR2 < 0 OrElse getR2 < r3 Then
@@ -987,9 +984,8 @@ Public Class MyMaths
                 objs(j) = Nothing
             End If
         Next
-        Dim objs2 As List(Of MyCurve) = objs
         ' objs is compacted, so indices after the cut shift.
-        objs2.RemoveAll(Function(m As MyCurve) m Is Nothing)
+        objs.RemoveAll(Function(m As MyCurve) m Is Nothing)
 
         Return otg
     End Function
@@ -1027,7 +1023,6 @@ Public Class MyMaths
             direction = -1
         End If
 
-        Dim otg2 As New MyCurve
         Dim pt As PointF
         ' This stops at the first curve that reaches height y in scan order, or gives
         ' PointF.Empty when none does. Entries must not be Nothing.
@@ -1035,8 +1030,6 @@ Public Class MyMaths
             pt = objs(j).PointOfCurve(y, 0, False)
             If Not pt.IsEmpty Then Exit For
         Next
-        otg2.Dispose()
-        otg2 = Nothing
 
         Return pt
     End Function
@@ -1044,7 +1037,6 @@ Public Class MyMaths
     ''' <summary> 返回坐标setPoint点及所在线索引 </summary>
     ''' <param name="reverse">True=从终端点到始端点，False=从始端点到终端点</param>
     Friend Function PointOfCurves(ByVal reverse As Boolean, ByVal objs As List(Of MyCurve), ByVal tagLen As Single) As Object()
-        Dim Objs2 As New List(Of MyCurve)
         Dim startIndex As Int16, endIndex As Int16, direction As Int16
         If Not reverse Then
             startIndex = 0
@@ -1285,8 +1277,7 @@ Public Class MyMaths
         Dim p2 As PointF = line.endPoint
         Dim r1 As Single = c1.radius
         cr2 = Math.Abs(cr2)
-        Dim A(2) As Single
-        A = LineNormalEquation(p1, p2)
+        Dim A() As Single = LineNormalEquation(p1, p2)
         Dim len0 As Single = Math.Abs(A(0) * p0.X + A(1) * p0.Y + A(2)) / Math.Sqrt(A(0) * A(0) + A(1) * A(1))
         ' For a positive arc radius, the line must cut the arc's circle and leave room for the
         ' fillet radius.
@@ -1310,21 +1301,19 @@ Public Class MyMaths
         Dim ip1 As PointF = LineCircleIntersection(A, p0, Math.Abs(r1 - cr2), clockwise)
         A = Nothing
         LineLenAndAng(p0, ip1, ang1)
-        Dim c11 As MyCurve = c1
         ' The center's angle must fall inside c1's angle range. An angle of 0 is retried as a
         ' full turn, and one above 1.5*PI as negative, to match arcs stored across angle 0.
-        If ang1 < c11.startAng OrElse ang1 > c11.endAng Then
+        If ang1 < c1.startAng OrElse ang1 > c1.endAng Then
             If ang1 = 0 Then
                 ang1 = 2 * Math.PI
-                If ang1 < c11.startAng OrElse ang1 > c11.endAng Then Return Nothing
+                If ang1 < c1.startAng OrElse ang1 > c1.endAng Then Return Nothing
             ElseIf ang1 > 1.5 * Math.PI Then
                 ang1 -= 2 * Math.PI
-                If ang1 < c11.startAng OrElse ang1 > c11.endAng Then Return Nothing
+                If ang1 < c1.startAng OrElse ang1 > c1.endAng Then Return Nothing
             Else
                 Return Nothing
             End If
         End If
-        c11 = Nothing
         If r1 < 0 Then
             ang1 += Math.PI
             If ang1 > 2 * Math.PI Then ang1 -= 2 * Math.PI
@@ -1496,10 +1485,9 @@ Public Class MyMaths
             End If
         Next
 
-        Dim objs3 As List(Of MyCurve) = objs
         ' The caller's list is compacted, so it keeps only the first getLen of the chain,
         ' measured from the chosen end.
-        objs3.RemoveAll(Function(m As MyCurve) m Is Nothing)
+        objs.RemoveAll(Function(m As MyCurve) m Is Nothing)
         If otg2 IsNot Nothing Then
             otg2.Dispose()
             otg2 = Nothing
@@ -1530,8 +1518,7 @@ Public Class MyMaths
 
             Else
                 '圆弧为基础（端面做弧，侧面是圆弧，顶点作直线）
-                Dim otg3 As New MyCurve
-                otg3 = New MyCurve(mp1.center, -mp1.radius, mp1.startAng, mp1.endAng) 'fillet函数是反逆时针的，所以要改变圆弧方向
+                Dim otg3 As New MyCurve(mp1.center, -mp1.radius, mp1.startAng, mp1.endAng) 'fillet函数是反逆时针的，所以要改变圆弧方向
                 For j As Integer = 0 To 0.5 * fr Step 1
                     otg2 = Fillet(otg3, aSide, fr - j, 1)
                     If otg2 IsNot Nothing Then Exit For
