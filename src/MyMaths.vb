@@ -291,20 +291,20 @@ Public Class MyMaths
 
         ' maxX starts at 0, so an empty list, or one lying wholly at negative X, returns 0.
         Dim maxX As Single
-        Dim i As Boolean
+        Dim rightmostOnArc As Boolean
 
         For Each c In objs
-            i = False
+            rightmostOnArc = False
             If c.type = 2 Then
                 ' For an arc, the circle's rightmost point is used only when PointPosition
                 ' returns 2 for it; otherwise the larger endpoint X is used.
                 Dim p As New PointF(c.center.X + Math.Abs(c.radius), c.center.Y)
                 If c.PointPosition(p, True) = 2 Then
-                    i = True
+                    rightmostOnArc = True
                     If p.X > maxX Then maxX = p.X
                 End If
             End If
-            If Not i Then
+            If Not rightmostOnArc Then
                 Dim x As Single = {c.startPoint.X, c.endPoint.X}.Max()
                 If x > maxX Then maxX = x
             End If
@@ -387,7 +387,7 @@ Public Class MyMaths
     Friend Function ExportDXF(ByVal objs As List(Of MyCurve), ByVal shortFileName As String) As Boolean
 
         Dim path1 As String = Environment.GetFolderPath(Environment.SpecialFolder.Personal)
-        Dim excelFile As String = IO.Path.Combine(path1, shortFileName)
+        Dim dxfBase As String = IO.Path.Combine(path1, shortFileName)
         Dim index As UInt16
         ' Nothing entries are removed from the caller's own list.
         objs.RemoveAll(Function(m As MyCurve) m Is Nothing)
@@ -396,7 +396,7 @@ Public Class MyMaths
         ' open, moves to the next index; any other ends the export with False.
         Do
             Try
-                path1 = excelFile & index & ".dxf"
+                path1 = dxfBase & index & ".dxf"
                 ' Minimal DXF with only an ENTITIES section, all on layer "0". Groups 10/20
                 ' are the center or start point, 11/21 the end point, 40 the radius, and 50/51
                 ' the start and end angles.
