@@ -56,9 +56,9 @@ Partial Public Class MyNormal
 		' PY_DB(71, 93) shows which table is loaded, so a table is reloaded only when the
 		' requested style needs the other one.
 		If PY_DB(71, 93) <> "ā/á/ǎ/à" And Tpy = 4 Then '如果没有赋值转换的音标,同时需要音标转化，则进行转换
-			DealVal_2()
+			LoadToneMarks()
 		ElseIf PY_DB(71, 93) <> "a1" And Tpy < 4 Then
-			DealVal_1()
+			LoadToneNumbers()
 		End If
 		For b = 1 To Len(Trim(TXT))
 			strWord = Mid(Trim(TXT), b, 1)
@@ -97,11 +97,11 @@ Partial Public Class MyNormal
 		Next
 		If FirU Then PinYin = FirUCase(PinYin)
 	End Function
-	Private Sub DealVal_1()
+	Private Sub LoadToneNumbers()
 		'数字声调(zhong1)：每个汉字只取第一个读音，去掉音标，在后面加声调数字(轻声为5)
 		Dim Marks As String = ChrW(&H304) & ChrW(&H301) & ChrW(&H30C) & ChrW(&H300)
 		Dim strWord As String, Tone As Integer
-		DealVal_2()
+		LoadToneMarks()
 		For R = 0 To 71
 			For C = 0 To 93
 				If PY_DB(R, C) > "" Then
@@ -118,7 +118,7 @@ Partial Public Class MyNormal
 			Next
 		Next
 	End Sub
-	Private Sub DealVal_2()
+	Private Sub LoadToneMarks()
 		'音标声调(ā/á/ǎ/à)：PinYin.txt每行为GB2312的一区(16-87区)，94个以空格分隔的位，一个汉字的全部读音以"/"分隔
 		' The character at row R, column C goes to PY_DB(87 - R, 94 - C). PY_Index(k) is the code
 		' of the last column of row 88 - k, so PinYin finds row R at o = 89 - R and y = 94 - C.
@@ -188,13 +188,13 @@ Partial Public Class MyNormal
 		Dim objWMIService As Object = GetObject("winmgmts:\\.\root\cimv2")
 		Dim colShares As Object
 		Dim strShareName As String
-		Dim PATH_UNC As String = Environ("ComputerName")
+		Dim computerName As String = Environ("ComputerName")
 		If myPath Like "\\*" Then
 			' Only UNC paths naming this computer, compared without case, are mapped; others
 			' return "".
-			If StrComp(PATH_UNC, Mid(myPath, 3, InStr(3, myPath, "\") - 3), 1) = 0 Then
+			If StrComp(computerName, Mid(myPath, 3, InStr(3, myPath, "\") - 3), 1) = 0 Then
 				Dim PATH_Root As String = System.IO.Path.GetPathRoot(myPath)
-				strShareName = Replace(PATH_Root, "\\" & PATH_UNC & "\", "", 1, -1, 1)
+				strShareName = Replace(PATH_Root, "\\" & computerName & "\", "", 1, -1, 1)
 				' Backslashes and quotes are escaped for the WQL string literal.
 				Dim wqlName As String = Replace(Replace(strShareName, "\", "\\"), "'", "\'")
 				colShares = objWMIService.ExecQuery("Select path from Win32_share where name='" & wqlName & "'")
@@ -206,7 +206,7 @@ Partial Public Class MyNormal
 			colShares = objWMIService.ExecQuery("Select path from Win32_share where not name like '%$'")
 			For Each shareName In colShares
 				If InStr(myPath, shareName.path, CompareMethod.Text) > 0 Then
-					XPath = Replace(myPath, shareName.path, "\\" & PATH_UNC & "\" & shareName.name, 1, -1, 1)
+					XPath = Replace(myPath, shareName.path, "\\" & computerName & "\" & shareName.name, 1, -1, 1)
 					Exit For
 				End If
 			Next
