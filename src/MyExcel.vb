@@ -208,8 +208,7 @@ Partial Public Class MyExcel
                     myTagInfo(0) = TagInfo
                     myShtN(0) = ShtN
                 End If
-                ' Passed as the ADO lock type: 1 read-only, 2 pessimistic.
-                If NewValue IsNot Nothing Then Action = 2 Else Action = 1 '1 只读  2 可更新
+                If NewValue IsNot Nothing Then Action = ADODB.LockTypeEnum.adLockPessimistic Else Action = ADODB.LockTypeEnum.adLockReadOnly '1 只读  2 可更新
                 Dim XValue(UBound(myTagInfo))
                 For i = 0 To UBound(myTagInfo)
                     If myShtN(i) Is Nothing Then

@@ -192,13 +192,13 @@ Partial Public Class MyNormal
 		If myPath Like "\\*" Then
 			' Only UNC paths naming this computer, compared without case, are mapped; others
 			' return "".
-			If StrComp(computerName, Mid(myPath, 3, InStr(3, myPath, "\") - 3), 1) = 0 Then
+			If StrComp(computerName, Mid(myPath, 3, InStr(3, myPath, "\") - 3), CompareMethod.Text) = 0 Then
 				Dim PATH_Root As String = System.IO.Path.GetPathRoot(myPath)
-				strShareName = Replace(PATH_Root, "\\" & computerName & "\", "", 1, -1, 1)
+				strShareName = Replace(PATH_Root, "\\" & computerName & "\", "", 1, -1, CompareMethod.Text)
 				' Backslashes and quotes are escaped for the WQL string literal.
 				Dim wqlName As String = Replace(Replace(strShareName, "\", "\\"), "'", "\'")
 				colShares = objWMIService.ExecQuery("Select path from Win32_share where name='" & wqlName & "'")
-				XPath = Replace(myPath, PATH_Root, colShares.Item("Win32_Share.Name='" & wqlName & "'").path, 1, -1, 1)
+				XPath = Replace(myPath, PATH_Root, colShares.Item("Win32_Share.Name='" & wqlName & "'").path, 1, -1, CompareMethod.Text)
 			End If
 		Else
 			' Shares ending in "$" are left out; the first share path found in myPath is replaced,
@@ -206,7 +206,7 @@ Partial Public Class MyNormal
 			colShares = objWMIService.ExecQuery("Select path from Win32_share where not name like '%$'")
 			For Each shareName In colShares
 				If InStr(myPath, shareName.path, CompareMethod.Text) > 0 Then
-					XPath = Replace(myPath, shareName.path, "\\" & computerName & "\" & shareName.name, 1, -1, 1)
+					XPath = Replace(myPath, shareName.path, "\\" & computerName & "\" & shareName.name, 1, -1, CompareMethod.Text)
 					Exit For
 				End If
 			Next
