@@ -1,7 +1,6 @@
 Partial Public Class MyNormal
 	Private PY_Index() As Integer
 	Private PY_DB(71, 93) As String
-	Private d As Process
 	Public Sub MultiLevelDir(ByVal dirPath As String)
 		'将可能的多级路径分解成单级路径,一级一级创建，以字符"\"隔开多级路径
 		Dim strPath As String
