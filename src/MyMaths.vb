@@ -939,7 +939,7 @@ Public Class MyMaths
             direction = -1
         End If
 
-        Dim otg2 As New MyCurve
+        Dim otg2 As MyCurve
         For i As Integer = startIndex To endIndex Step direction
             otg2 = objs(i)
             If otg2 IsNot Nothing Then
@@ -1048,7 +1048,7 @@ Public Class MyMaths
             direction = -1
         End If
 
-        Dim otg2 As New MyCurve
+        Dim otg2 As MyCurve
         Dim tagPoint As PointF
         Dim curLen, len As Single
         Dim Index As Integer
@@ -1423,7 +1423,7 @@ Public Class MyMaths
             endIndex = 0
             direction = -1
         End If
-        Dim otg2 As New MyCurve
+        Dim otg2 As MyCurve
         Dim LT, len As Single
         Dim rang As Boolean
         For j As Integer = startIndex To endIndex Step direction
